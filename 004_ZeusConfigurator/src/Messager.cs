@@ -1,6 +1,7 @@
 using System;
 using System.Windows.Forms;
 using Ralrevio.LicenseCommon.Messaging;
+using Message = Ralrevio.LicenseCommon.Messaging.Message;
 
 namespace ZeusConfigurator
 {

@@ -311,7 +311,7 @@ Public Class UserActionLogger
         Dim search As LogDataAction = Nothing
         ' Linear scan over all entries; the first match is used.
         For Each item As UserActionLog In _data
-            If item.Type <> eEventType.OpenAction Then Continue For
+            If item.Type <> eEventType.DoAction Then Continue For
             ' Each entry's Data must be the class that matches its Type. Every entry created here
             ' keeps that pairing; an entry added through IUserActionLogger.Log with a mismatched
             ' pair makes this DirectCast throw InvalidCastException.
@@ -325,7 +325,7 @@ Public Class UserActionLogger
         Next
         If search Is Nothing Then
             search = New LogDataAction With {.ActionName = actionName, .Description = description}
-            Me.Log(New UserActionLog With {.Type = eEventType.OpenAction, .Data = search})
+            Me.Log(New UserActionLog With {.Type = eEventType.DoAction, .Data = search})
         End If
         Return search
     End Function
@@ -333,7 +333,7 @@ Public Class UserActionLogger
     Private Function GetForm(formID As String) As LogDataForm
         Dim search As LogDataForm = Nothing
         For Each item As UserActionLog In _data
-            If item.Type <> eEventType.OpenForm Then Continue For
+            If item.Type <> eEventType.FormOpen Then Continue For
             If DirectCast(item.Data, LogDataForm).FormID = formID Then
                 search = DirectCast(item.Data, LogDataForm)
                 Exit For
@@ -341,7 +341,7 @@ Public Class UserActionLogger
         Next
         If search Is Nothing Then
             search = New LogDataForm With {.FormID = formID}
-            Me.Log(New UserActionLog With {.Type = eEventType.OpenForm, .Data = search})
+            Me.Log(New UserActionLog With {.Type = eEventType.FormOpen, .Data = search})
         End If
         Return search
     End Function
@@ -380,7 +380,7 @@ Public Class UserActionLogger
 
     Private Function GetOpenFirm(firmName As String, firmID As String) As LogDataFirmOpen
         Dim search As LogDataFirmOpen = _data.Where(Function(logData As UserActionLog)
-                                                        Return CInt(logData.Type) = eEventType.OpenFirm
+                                                        Return CInt(logData.Type) = eEventType.FirmOpen
                                                     End Function).Select(Function(logData As UserActionLog)
                                                                              Return DirectCast(logData.Data, LogDataFirmOpen)
                                                                          End Function).Where(Function(logDataFirmOpen As LogDataFirmOpen)
@@ -388,14 +388,14 @@ Public Class UserActionLogger
                                                                                              End Function).FirstOrDefault()
         If search Is Nothing Then
             search = New LogDataFirmOpen With {.FirmName = firmName, .FirmID = firmID}
-            Me.Log(New UserActionLog With {.Type = eEventType.OpenFirm, .Data = search})
+            Me.Log(New UserActionLog With {.Type = eEventType.FirmOpen, .Data = search})
         End If
         Return search
     End Function
 
     Private Function GetAnalyseEmail([variant] As Integer) As LogDataAutomaticAnalyseEmail
         Dim search As LogDataAutomaticAnalyseEmail = _data.Where(Function(logData As UserActionLog)
-                                                                     Return CInt(logData.Type) = eEventType.SendAutomaticAnalyseEmail
+                                                                     Return CInt(logData.Type) = eEventType.AutomaticAnalyseEmail
                                                                  End Function).Select(Function(logData As UserActionLog)
                                                                                           Return DirectCast(logData.Data, LogDataAutomaticAnalyseEmail)
                                                                                       End Function).Where(Function(logDataAutoAnalEmail As LogDataAutomaticAnalyseEmail)
@@ -403,14 +403,14 @@ Public Class UserActionLogger
                                                                                                           End Function).FirstOrDefault()
         If search Is Nothing Then
             search = New LogDataAutomaticAnalyseEmail With {.Variant = [variant].ToString()}
-            Me.Log(New UserActionLog With {.Type = eEventType.SendAutomaticAnalyseEmail, .Data = search})
+            Me.Log(New UserActionLog With {.Type = eEventType.AutomaticAnalyseEmail, .Data = search})
         End If
         Return search
     End Function
 
     Private Function GetAnalyseOpen(guid As String, name As String) As LogDataAnalyseOpen
         Dim search As LogDataAnalyseOpen = _data.Where(Function(logData As UserActionLog)
-                                                           Return CInt(logData.Type) = eEventType.OpenAnalyse
+                                                           Return CInt(logData.Type) = eEventType.AnalyseOpen
                                                        End Function).Select(Function(logData As UserActionLog)
                                                                                 Return DirectCast(logData.Data, LogDataAnalyseOpen)
                                                                             End Function).Where(Function(logDataAnalOpen As LogDataAnalyseOpen)
@@ -418,14 +418,14 @@ Public Class UserActionLogger
                                                                                                 End Function).FirstOrDefault()
         If search Is Nothing Then
             search = New LogDataAnalyseOpen With {.Guid = guid, .Name = name}
-            Me.Log(New UserActionLog With {.Type = eEventType.OpenAnalyse, .Data = search})
+            Me.Log(New UserActionLog With {.Type = eEventType.AnalyseOpen, .Data = search})
         End If
         Return search
     End Function
 
     Private Function GetDashboardOpen(guid As String, name As String) As LogDataDashboardOpen
         Dim search As LogDataDashboardOpen = _data.Where(Function(logData As UserActionLog)
-                                                             Return CInt(logData.Type) = eEventType.OpenDashboard
+                                                             Return CInt(logData.Type) = eEventType.DashboardOpen
                                                          End Function).Select(Function(logData As UserActionLog)
                                                                                   Return DirectCast(logData.Data, LogDataDashboardOpen)
                                                                               End Function).Where(Function(logDataDashOpen As LogDataDashboardOpen)
@@ -433,7 +433,7 @@ Public Class UserActionLogger
                                                                                                   End Function).FirstOrDefault()
         If search Is Nothing Then
             search = New LogDataDashboardOpen With {.Guid = guid, .Name = name}
-            Me.Log(New UserActionLog With {.Type = eEventType.OpenDashboard, .Data = search})
+            Me.Log(New UserActionLog With {.Type = eEventType.DashboardOpen, .Data = search})
         End If
         Return search
     End Function

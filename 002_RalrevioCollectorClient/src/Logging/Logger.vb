@@ -60,6 +60,7 @@ Namespace Logging
         ''' </summary>
         Private Function GetSystemPublicDirectory() As String
             Dim commonDocuments As String = Environment.GetFolderPath(Environment.SpecialFolder.CommonDocuments)
+            If commonDocuments = "" Then Return Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
             Dim directoryInfo = New IO.DirectoryInfo(commonDocuments)
             Return directoryInfo.Parent.FullName
         End Function

@@ -78,7 +78,7 @@ namespace ZeusConfigurator.ViewModels {
         /// </summary>
         private bool ProcessClientError() {
             if (!string.IsNullOrEmpty(_client.LastError)) {
-                Messager.ShowMessage(new Ralrevio.LicenseCommon.Messaging.Message() { MessageText = $"{Properties.Resources.ServerError}\n\n{_client.LastError}", MessageType = Ralrevio.LicenseCommon.Messaging.MessagerEnums.eMessageType.ERR });
+                Messager.ShowMessage(new Ralrevio.LicenseCommon.Messaging.Message() { MessageText = $"{Properties.Resources.ServerError}\n\n{_client.LastError}", MessageType = Ralrevio.LicenseCommon.Messaging.MessagerEnums.eMessageType.Error });
                 return false;
             }
 

@@ -64,7 +64,7 @@ namespace ZeusConfigurator.ViewModels {
             if (string.IsNullOrEmpty(_client.LastError)) {
                 License = result.ResponseData?.SignedLicense;
             } else {
-                result = new LicenseServiceResult<GetLicenseResponseData>(null, new Ralrevio.LicenseCommon.Messaging.Message() { MessageText = $"{Properties.Resources.ServerError}\n\n{_client.LastError}", MessageType = Ralrevio.LicenseCommon.Messaging.MessagerEnums.eMessageType.ERR });
+                result = new LicenseServiceResult<GetLicenseResponseData>(null, new Ralrevio.LicenseCommon.Messaging.Message() { MessageText = $"{Properties.Resources.ServerError}\n\n{_client.LastError}", MessageType = Ralrevio.LicenseCommon.Messaging.MessagerEnums.eMessageType.Error });
             }
 
             return result;

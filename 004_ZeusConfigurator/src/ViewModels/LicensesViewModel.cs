@@ -140,7 +140,7 @@ namespace ZeusConfigurator.ViewModels {
                             LicenseToManage.License = result.ResponseData.SignedLicense;
                             if (verificationResult != null)
                                 LicenseToManage.RenewVerification(verificationResult);
-                            Messager.ShowMessage(new Message() { MessageText = messageText, MessageType = MessagerEnums.eMessageType.INF });
+                            Messager.ShowMessage(new Message() { MessageText = messageText, MessageType = MessagerEnums.eMessageType.Infomation });
                             break;
 
                         case Ralrevio.Licenses.Utils.GetLicenseResult.TimeSynced:
@@ -150,7 +150,7 @@ namespace ZeusConfigurator.ViewModels {
                                 LicenseToManage.RenewVerification(verificationResult);
                             break;
 
-                        case Ralrevio.Licenses.Utils.GetLicenseResult.Blocked:
+                        case Ralrevio.Licenses.Utils.GetLicenseResult.LicenseBlocked:
                             // Marks the entry locally so the grid flags it even though the server
                             // returned no new license.
                             LicenseToManage.Tooltip = "Licencia je zablokovaná";
@@ -173,10 +173,10 @@ namespace ZeusConfigurator.ViewModels {
             var returnResult = result;
             // Automatic update needs no prompt; ConfirmationNeeded asks the user, and the question
             // is skipped entirely for any other result.
-            if (lowerLicense.Result == Ralrevio.LicenseCommon.ServerMessaging.eLowerLicenseResult.AutomaticUpdate ||
-                lowerLicense.Result == Ralrevio.LicenseCommon.ServerMessaging.eLowerLicenseResult.ConfirmationNeeded && Messager.AskMessage(new Message() {
+            if (lowerLicense.Result == Ralrevio.LicenseCommon.ServerMessaging.eLowerLicenseResult.Zostava ||
+                lowerLicense.Result == Ralrevio.LicenseCommon.ServerMessaging.eLowerLicenseResult.Uzitie && Messager.AskMessage(new Message() {
                     MessageText = $"{string.Format(Properties.Resources.LowerLicenseMessage, lowerLicense.NewPayrollCount)}\n\n{string.Format(Properties.Resources.LowerLicenseHint, lowerLicense.CurrentPayrollCount, lowerLicense.NewPayrollCount)}",
-                    MessageType = MessagerEnums.eMessageType.QST,
+                    MessageType = MessagerEnums.eMessageType.Question,
                     Buttons = MessagerEnums.eButtons.YesNo
                 }) == MessagerEnums.eMessageResult.Yes) {
                 _client.UpdateWithLowerLicense(LicenseToManage.License.License.LicenseNumber);
@@ -188,9 +188,9 @@ namespace ZeusConfigurator.ViewModels {
 
             // Empty message when the user declined the smaller license, so nothing extra is
             // announced.
-            if (lowerLicense.Result == Ralrevio.LicenseCommon.ServerMessaging.eLowerLicenseResult.AutomaticUpdate)
+            if (lowerLicense.Result == Ralrevio.LicenseCommon.ServerMessaging.eLowerLicenseResult.Zostava)
                 messageText = string.Format(Properties.Resources.LicenseUpdatedWithLowerMessage, lowerLicense.CurrentPayrollCount);
-            else if (lowerLicense.Result == Ralrevio.LicenseCommon.ServerMessaging.eLowerLicenseResult.ConfirmationNeeded && !needsVerification)
+            else if (lowerLicense.Result == Ralrevio.LicenseCommon.ServerMessaging.eLowerLicenseResult.Uzitie && !needsVerification)
                 messageText = string.Empty;
             else
                 messageText = Properties.Resources.LicenseActual;
@@ -228,7 +228,7 @@ namespace ZeusConfigurator.ViewModels {
 
         private bool ProcessClientError() {
             if (!string.IsNullOrEmpty(_client.LastError)) {
-                Messager.ShowMessage(new Message() { MessageText = $"{Properties.Resources.ServerError}\n\n{_client.LastError}", MessageType = MessagerEnums.eMessageType.ERR });
+                Messager.ShowMessage(new Message() { MessageText = $"{Properties.Resources.ServerError}\n\n{_client.LastError}", MessageType = MessagerEnums.eMessageType.Error });
                 return false;
             }
 

@@ -85,14 +85,14 @@ Public Class WebApiSendService
         task.ContinueWith(Function(t As Task(Of String))
                               Dim e As New WebApiSendServiceEventArgs()
                               If (t.IsFaulted) Then
-                                  e.ResponseData = New CollectorResponseData() With {.Result = Types.eResultType.ResultTypeError}
+                                  e.ResponseData = New CollectorResponseData() With {.Result = Types.eResultType.GeneralError}
                                   ' Flatten unwraps the nested AggregateException, so the message
                                   ' is the first real failure: "NoInternetConnection", the HTTP
                                   ' library's error, or the server's error body.
                                   e.ResponseData.Message = t.Exception.Flatten().InnerException.Message
                                   RaiseEvent SendFailed(Nothing, e)
                               ElseIf (t.IsCompleted) Then
-                                  e.ResponseData = New CollectorResponseData() With {.Result = Types.eResultType.ResultTypeOK}
+                                  e.ResponseData = New CollectorResponseData() With {.Result = Types.eResultType.OK}
                                   RaiseEvent SendCompleted(Nothing, e)
                               Else
                                   e.ResponseData = JsonConvert.DeserializeObject(Of CollectorResponseData)(t.Result)

@@ -279,7 +279,7 @@ namespace Ralrevio.OlympLicService
 			if (reply.ResponseData?.Result == GetLicenseResult.LicenceAlreadyActivated)
 			{
 				_licActivator.Deactivate(licInfo.LicenseNumber);
-				reply.ResponseData.Result = GetLicenseResult.NotFound;
+				reply.ResponseData.Result = GetLicenseResult.LicenseNotFound;
 			}
 			else if (reply.ResponseData?.Result == GetLicenseResult.OK)
 			{
@@ -289,7 +289,7 @@ namespace Ralrevio.OlympLicService
 					_licActivator.Deactivate(licInfo.LicenseNumber);
 					reply.ResponseData.Result = GetLicenseResult.LicenceHasExpired;
 					reply.ResponseMessage.MessageText = Properties.LicenseResultMessages.StandardLic;
-					reply.ResponseMessage.MessageType = Ralrevio.LicenseCommon.Messaging.MessagerEnums.eMessageType.ErrMsg;
+					reply.ResponseMessage.MessageType = Ralrevio.LicenseCommon.Messaging.MessagerEnums.eMessageType.Error;
 				}
 			}
 		}
@@ -340,8 +340,8 @@ namespace Ralrevio.OlympLicService
 			LicenseServiceResult<Ralrevio.Licenses.Utils.Models.SignedLicense<string>> savedLicense = _licFile.ReadLicenseFromFile(licInfo.LicenseNumber);
 
 			LicenseServiceResult<Ralrevio.Licenses.Utils.Models.DeactivateInstallationResponseData> reply = _licActivator.Deactivate(licInfo.LicenseNumber);
-			if (reply.ResponseData?.Result == LicenseDeactivationResult.AllOK ||
-				reply.ResponseData?.Result == LicenseDeactivationResult.NotFound)
+			if (reply.ResponseData?.Result == LicenseDeactivationResult.OK ||
+				reply.ResponseData?.Result == LicenseDeactivationResult.InstallationNotFound)
 			{
 				_synchronizer.DeaktivateLicense(savedLicense.ResponseData);
 
@@ -364,7 +364,7 @@ namespace Ralrevio.OlympLicService
 			{
 				reply = _licFile.VerifyLicense(savedLicense.ResponseData);
 
-				if (reply.ResponseData == LicenseEnums.eLicenseVerificationResult.lcWrongData)
+				if (reply.ResponseData == LicenseEnums.eLicenseVerificationResult.InvalidSignature)
 				{
 					if (_licFile.IsLicenseExpired(savedLicense.ResponseData) == false)
 					{
@@ -379,7 +379,7 @@ namespace Ralrevio.OlympLicService
 			}
 			else
 			{
-				reply = new LicenseServiceResult<LicenseEnums.eLicenseVerificationResult>(LicenseEnums.eLicenseVerificationResult.lcLicenseNumberNotFound, _licFile.GetVerifyLicenseResultMessage(LicenseEnums.eLicenseVerificationResult.lcLicenseNumberNotFound));
+				reply = new LicenseServiceResult<LicenseEnums.eLicenseVerificationResult>(LicenseEnums.eLicenseVerificationResult.LicenseNotFound, _licFile.GetVerifyLicenseResultMessage(LicenseEnums.eLicenseVerificationResult.LicenseNotFound));
 			}
 
 			return CreateServerResponse(LicServerMessage.eMessageType.VerifyReply, reply);

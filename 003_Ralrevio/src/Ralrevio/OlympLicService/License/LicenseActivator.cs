@@ -102,7 +102,7 @@ namespace Ralrevio.OlympLicService.License
         {
             // A null response is treated as a failure and goes to the message branch, which reads
             // data.Result, so a null here would throw instead of producing a message.
-            if (data != null && data.Result == GetLicenseResult.Ok)
+            if (data != null && data.Result == GetLicenseResult.OK)
             {
                 return new LicenseServiceResult<GetLicenseResponseData>(data);
             }
@@ -120,7 +120,7 @@ namespace Ralrevio.OlympLicService.License
         {
             // Same rule as for activation: only an Ok result counts as success, and a null
             // response reaches the message lookup and throws there.
-            if (data != null && data.Result == LicenseDeactivationResult.Ok)
+            if (data != null && data.Result == LicenseDeactivationResult.OK)
             {
                 return new LicenseServiceResult<DeactivateInstallationResponseData>(data);
             }
@@ -159,11 +159,11 @@ namespace Ralrevio.OlympLicService.License
                         MessageText = $"{LicenseResultMessages.Unsuccessful}\n{LicenseResultMessages.Undefined}",
                         MessageType = Ralrevio.LicenseCommon.Messaging.MessagerEnums.eMessageType.Error
                     };
-                case GetLicenseResult.Ok:
+                case GetLicenseResult.OK:
                     return new Message()
                     {
                         MessageText = LicenseResultMessages.Ok,
-                        MessageType = Ralrevio.LicenseCommon.Messaging.MessagerEnums.eMessageType.Info
+                        MessageType = Ralrevio.LicenseCommon.Messaging.MessagerEnums.eMessageType.Infomation
                     };
                 // InstallationCountOverflow is the only outcome that gives the user both a tip and
                 // a link.
@@ -215,7 +215,7 @@ namespace Ralrevio.OlympLicService.License
                     };
                 // Ok is reached only through a direct call, because ProcessDeactivateResponseData
                 // handles Ok before this method runs.
-                case LicenseDeactivationResult.Ok:
+                case LicenseDeactivationResult.OK:
                     return new Message()
                     {
                         MessageText = LicenseResultMessages.Ok,

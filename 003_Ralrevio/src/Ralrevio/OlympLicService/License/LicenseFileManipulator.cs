@@ -233,7 +233,7 @@ namespace Ralrevio.OlympLicService.License
         {
             var res = lic;
             var verificationResult = _client.VerifyLicense(lic);
-            if (verificationResult == LicenseVerificationResult.InvalidHardwareIdOrProduct)
+            if (verificationResult == LicenseEnums.eLicenseVerificationResult.InvalidHardwareIdOrProduct)
             {
                 // If reactivation fails, ResponseData is null, so this line throws.
                 res = _reactivationMethod(lic.License.LicenseNumber).ResponseData.SignedLicense;
