@@ -155,9 +155,8 @@ namespace Ralrevio.OlympLicService.PayrollChecking
         {
             RegistrySecurity security = new RegistrySecurity();
             SecurityIdentifier securityIdentifier = new SecurityIdentifier((_setProtection ? WellKnownSidType.LocalSystemSid : WellKnownSidType.WorldSid), null);
-            // InheritOnly with InheritanceFlags.None means the rule does not apply to the key
-            // itself nor propagate, so the ACE has no effective access on this key.
-            RegistryAccessRule accessRule = new RegistryAccessRule(securityIdentifier, RegistryRights.FullControl, InheritanceFlags.None, PropagationFlags.InheritOnly, AccessControlType.Allow);
+            // The rule applies to the key itself and does not propagate to subkeys.
+            RegistryAccessRule accessRule = new RegistryAccessRule(securityIdentifier, RegistryRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow);
             security.AddAccessRule(accessRule);
             if (_setProtection)
             {
@@ -166,7 +165,12 @@ namespace Ralrevio.OlympLicService.PayrollChecking
                 // the rule added above.
                 security.SetAccessRuleProtection(true, false);
             }
-            key.SetAccessControl(security);
+            try
+            {
+                key.SetAccessControl(security);
+            }
+            catch (PlatformNotSupportedException)
+            { }
         }
 
         public void DeleteValue(string key, string value)

@@ -90,11 +90,16 @@ namespace Ralrevio.OlympLicService.PayrollChecking
         {
             FileSecurity security = new FileSecurity();
             SecurityIdentifier securityIdentifier = new SecurityIdentifier(WellKnownSidType.LocalSystemSid, null);
-            FileSystemAccessRule accessRule = new FileSystemAccessRule(securityIdentifier, FileSystemRights.FullControl, InheritanceFlags.None, PropagationFlags.InheritOnly, AccessControlType.Allow);
+            FileSystemAccessRule accessRule = new FileSystemAccessRule(securityIdentifier, FileSystemRights.FullControl, InheritanceFlags.None, PropagationFlags.None, AccessControlType.Allow);
             security.AddAccessRule(accessRule);
             security.SetOwner(securityIdentifier);
             security.SetAccessRuleProtection(true, false);
-            File.SetAccessControl(fileName, security);
+            try
+            {
+                File.SetAccessControl(fileName, security);
+            }
+            catch (PlatformNotSupportedException)
+            { }
         }
 
         public byte[] ReadAllBytes(string filePath)
