@@ -18,10 +18,10 @@ fi
 gcc -shared -fPIC -O2 -o stubs/wininet/libwininet.so stubs/wininet/wininet.c
 
 mkdir -p .build
-rm -f .build/Security.sln
+rm -f .build/Security.slnx
 dotnet new sln -n Security -o .build >/dev/null
-dotnet sln .build/Security.sln add $(find . -path ./.build -prune -o \( -name '*.csproj' -o -name '*.vbproj' \) -print | grep -v '/obj/' | sort) >/dev/null
-dotnet build .build/Security.sln -c Release -nologo -v q -clp:ErrorsOnly
+dotnet sln .build/Security.slnx add $(find . -path ./.build -prune -o \( -name '*.csproj' -o -name '*.vbproj' \) -print | grep -v '/obj/' | sort) >/dev/null
+dotnet build .build/Security.slnx -c Release -nologo -v q -clp:ErrorsOnly
 
 runner=$(ls -d ~/.nuget/packages/xunit.runner.console/*/tools/net48 | tail -n 1)/xunit.console.exe
 tests=$(find . -path '*/bin/Release/*' -name '*.Tests.dll' | sort)
