@@ -130,16 +130,12 @@ namespace DevExpress.XtraGrid.Views.Base
         public Graphics Graphics { get; }
         public Rectangle Bounds { get; }
         public AppearanceObject Appearance { get; }
-        public bool Handled { get; set; }
     }
 
     public delegate void CustomDrawEventHandler(object sender, CustomDrawEventArgs e);
 
     public class FocusedRowChangedEventArgs : EventArgs
     {
-        public FocusedRowChangedEventArgs(int prevFocusedRowHandle, int focusedRowHandle) { PrevFocusedRowHandle = prevFocusedRowHandle; FocusedRowHandle = focusedRowHandle; }
-        public int PrevFocusedRowHandle { get; }
-        public int FocusedRowHandle { get; }
     }
 
     public delegate void FocusedRowChangedEventHandler(object sender, FocusedRowChangedEventArgs e);
@@ -178,7 +174,7 @@ namespace DevExpress.XtraGrid.Views.Base
             _focused = rowHandle;
             _focusedRow = row;
             Layout();
-            if (changed) FocusedRowChanged?.Invoke(this, new FocusedRowChangedEventArgs(previous, rowHandle));
+            if (changed) FocusedRowChanged?.Invoke(this, new FocusedRowChangedEventArgs());
         }
 
         public int GetRowHandle(int dataSourceIndex) => IsValid(dataSourceIndex) ? dataSourceIndex : GridControl.InvalidRowHandle;
