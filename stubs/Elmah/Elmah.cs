@@ -11,14 +11,12 @@ namespace Elmah
         public Error(Exception e)
         {
             if (e == null) throw new ArgumentNullException("e");
-            Exception = e;
             Type = e.GetType().FullName;
             Message = e.Message;
             Detail = e.ToString();
             Time = DateTime.Now;
         }
 
-        public Exception Exception { get; private set; }
         public string Type { get; set; }
         public string Message { get; set; }
         public string Detail { get; set; }
