@@ -25,13 +25,15 @@ dotnet build .build/Security.slnx -c Release -nologo -v q -clp:ErrorsOnly
 
 runner=$(ls -d ~/.nuget/packages/xunit.runner.console/*/tools/net48 | tail -n 1)/xunit.console.exe
 tests=$(find . -path '*/bin/Release/*' -name '*.Tests.dll' | sort)
-rm -rf .build/results && mkdir -p .build/results
+rm -rf .build/results .build/home && mkdir -p .build/results
 status=0
 i=0
 for t in $tests; do
   i=$((i + 1))
-  # each test assembly runs from its own folder, so its stand-ins and settings are found beside it
-  (cd "$(dirname "$t")" && xvfb-run -a mono "$runner" "$(basename "$t")" -noappdomain -nologo -xml "$OLDPWD/.build/results/$i.xml") || status=1
+  # each test assembly runs from its own folder, so its stand-ins and settings are found beside it,
+  # with a new empty HOME, as on a new machine (no Mono key store, no saved user settings)
+  mkdir -p .build/home/$i
+  (cd "$(dirname "$t")" && HOME="$OLDPWD/.build/home/$i" xvfb-run -a mono "$runner" "$(basename "$t")" -noappdomain -nologo -xml "$OLDPWD/.build/results/$i.xml") || status=1
 done
 python3 - .build/results/*.xml <<'PY'
 import sys, xml.etree.ElementTree as ET

@@ -313,37 +313,40 @@ namespace OlympLicService.Tests
 			Assert.Equal(typeof(Svc).Assembly.GetName().Version.ToString(), r);
 		}
 
-		// S11: settings sent by the client are persisted.
+		// S11: settings sent to the service are kept in its user.config and read back, through the
+		// service's own OlympLicService.exe.config (a domain whose entry assembly is the service).
 		[Fact]
 		public void S11_SettingsPersisted()
 		{
-			var s = R.Settings.Default;
-			bool test = s.TestServer, disc = s.IsDiscoverable;
-			string auto = s.ProxyAuto, manual = s.ProxyManual;
-			using (var c = Client())
+			var domain = AppDomain.CreateDomain("S11", null, new AppDomainSetup { ApplicationBase = Folder, ConfigurationFile = Path.Combine(Folder, "OlympLicService.exe.config") });
+			try
 			{
-				try
-				{
-					c.SetServer(!test);
-					c.SetDiscovery(!disc);
-					c.SetProxyDefault("http://proxy.test:3128");
-					c.SetProxyManual("http://manual.test:8080");
-					Assert.Equal("", c.LastError);
-					Assert.Equal(!test, s.TestServer);
-					Assert.Equal(!disc, s.IsDiscoverable);
-					Assert.Equal("http://proxy.test:3128", s.ProxyAuto);
-					Assert.Equal("http://manual.test:8080", s.ProxyManual);
-					s.Reload();
-					Assert.Equal("http://manual.test:8080", s.ProxyManual);
-				}
-				finally
-				{
-					c.SetServer(test);
-					c.SetDiscovery(disc);
-					c.SetProxyDefault(auto);
-					c.SetProxyManual(manual);
-				}
+				domain.ExecuteAssembly(Path.Combine(Folder, "OlympLicService.exe"));
+				domain.DoCallBack(SetAndReloadSettings);
+				var sent = (object[])domain.GetData("sent");
+				Assert.Equal(sent, (object[])domain.GetData("read"));
 			}
+			finally { AppDomain.Unload(domain); }
+		}
+
+		private static void SetAndReloadSettings()
+		{
+			var s = R.Settings.Default;
+			var before = new object[] { s.TestServer, s.IsDiscoverable, s.ProxyAuto, s.ProxyManual };
+			var sent = new object[] { !s.TestServer, !s.IsDiscoverable, "http://proxy.test:3128", "http://manual.test:8080" };
+			var session = new Session(new Svc());
+			void Set(object[] v)
+			{
+				session.Ask(T.SetTestServer, v[0].ToString());
+				session.Ask(T.SetDiscovery, v[1].ToString());
+				session.Ask(T.SetProxyDefault, v[2]);
+				session.Ask(T.SetProxyManual, v[3]);
+			}
+			Set(sent);
+			s.Reload();
+			AppDomain.CurrentDomain.SetData("sent", sent);
+			AppDomain.CurrentDomain.SetData("read", new object[] { s.TestServer, s.IsDiscoverable, s.ProxyAuto, s.ProxyManual });
+			Set(before);
 		}
 
 		private static PayrollInfo P(string company, int month, int count) =>

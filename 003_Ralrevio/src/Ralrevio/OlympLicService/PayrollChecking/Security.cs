@@ -6,6 +6,10 @@ namespace Ralrevio.OlympLicService.PayrollChecking
 {
     internal static class Security
     {
+        // Mono makes the user's data-protection key on its first use; two threads doing that at once
+        // each make their own, and data protected with the lost key cannot be unprotected.
+        private static readonly object protectionLock = new object();
+
         public static string CalculateHash(string data)
         {
             MD5 md5 = MD5.Create();
@@ -25,7 +29,8 @@ namespace Ralrevio.OlympLicService.PayrollChecking
             byte[] uglyEntropy = Encoding.ASCII.GetBytes(entropy);
             // CurrentUser scope ties the result to the account running the process; data protected
             // under one account cannot be unprotected under another.
-            return ProtectedData.Protect(uglyData, uglyEntropy, DataProtectionScope.CurrentUser);
+            lock (protectionLock)
+                return ProtectedData.Protect(uglyData, uglyEntropy, DataProtectionScope.CurrentUser);
         }
 
         public static string UnprotectData(byte[] data, string entropy)
@@ -33,7 +38,9 @@ namespace Ralrevio.OlympLicService.PayrollChecking
             // Entropy must be the exact same string used to protect, or Unprotect throws a
             // CryptographicException.
             byte[] uglyEntropy = Encoding.ASCII.GetBytes(entropy);
-            byte[] uglyData = ProtectedData.Unprotect(data, uglyEntropy, DataProtectionScope.CurrentUser);
+            byte[] uglyData;
+            lock (protectionLock)
+                uglyData = ProtectedData.Unprotect(data, uglyEntropy, DataProtectionScope.CurrentUser);
             return Encoding.UTF8.GetString(uglyData);
         }
     }
