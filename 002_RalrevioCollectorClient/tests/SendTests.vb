@@ -1,10 +1,13 @@
 Imports System.Collections.Concurrent
+Imports System.Net
+Imports System.Threading.Tasks
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
 Imports Newtonsoft.Json.Linq
 Imports Ralrevio.Collector.Client.Collector
+Imports Ralrevio.Collector.Client.Collector.SendService
 Imports Ralrevio.Collector.Client.Collector.SendService.Authorization
 Imports Ralrevio.Collector.Client.Logging
 Imports Ralrevio.Collector.Client.Shared
@@ -59,9 +62,9 @@ Public Class SendTests
     End Sub
 
     ''' <summary>The program's own logger (Debug and Local: the stand-in) with its events recorded.</summary>
-    Private Function NewLogger() As UserActionLogger
+    Private Function NewLogger(Optional sendService As ISendService = Nothing) As UserActionLogger
         SetSettings(True, True)
-        Dim logger As New UserActionLogger(Nothing)
+        Dim logger = If(sendService Is Nothing, New UserActionLogger(Nothing), New UserActionLogger(sendService, Global.Ralrevio.Collector.Client.Logging.Logger.Default))
         AddHandler logger.SendCompleted, Sub(s, e) _results.Add(New SendResult With {.Completed = True, .Text = e.ResponseData.ToString()})
         AddHandler logger.SendFailed, Sub(s, e) _results.Add(New SendResult With {.Completed = False, .Text = e.ResponseData.ToString()})
         Return logger
@@ -116,6 +119,29 @@ Public Class SendTests
         Assert.False(result.Completed)
         Assert.Equal("GeneralError; Invalid signature", result.Text)
         Assert.Equal(before + 1, ErrorFilesWith("Invalid signature").Length)
+    End Sub
+
+    <Fact>
+    Public Sub C4_SuccessStatusWithErrorResultInBodyFails()
+        Const url As String = "http://localhost:13112/api/v1/collector/"
+        Using server As New HttpListener()
+            server.Prefixes.Add(url)
+            server.Start()
+            Dim answer = Task.Run(Sub()
+                                      Dim ctx = server.GetContext()
+                                      Dim body = Encoding.UTF8.GetBytes("{""Result"":2,""Message"":""Unknown customer""}")
+                                      ctx.Response.OutputStream.Write(body, 0, body.Length)
+                                      ctx.Response.Close()
+                                  End Sub)
+            Dim logger = NewLogger(New WebApiSendService(url, TimeSpan.FromSeconds(30), Nothing))
+            logger.LogFormOpen("F1")
+            logger.SendLogs(Info(CollectorStandIn.PassPhrase))
+
+            Dim result = NextResult()
+            Assert.False(result.Completed)
+            Assert.Equal("FAIL; Unknown customer", result.Text)
+            answer.Wait()
+        End Using
     End Sub
 
     <Fact>

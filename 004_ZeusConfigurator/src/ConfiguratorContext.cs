@@ -51,22 +51,38 @@ namespace ZeusConfigurator
             if (this.CheckServiceExists(SERVICE_NAME))
             { 
                 _sc = new ServiceController(SERVICE_NAME);
-                // Opening the configurator starts the service if it is stopped. The menu then
-                // begins in the "running" state, with Start disabled and Stop enabled.
+                // Opening the configurator starts the service if it is stopped, or continues it if
+                // it is paused. The menu then begins in the "running" state, with Start disabled and
+                // Stop enabled; if that fails, the error is shown and the menu begins "stopped".
+                var running = true;
                 if ((_sc.Status != ServiceControllerStatus.Running) && (_sc.Status != ServiceControllerStatus.StartPending))
                 {
-                    _sc.Start();
+                    try
+                    {
+                        if (_sc.Status == ServiceControllerStatus.Paused)
+                            _sc.Continue();
+                        else
+                            _sc.Start();
+                    }
+                    catch (Exception exc)
+                    {
+                        running = false;
+                        MessageBox.Show(string.Format("{0}\n\n{1} {2}", Resources.CannotStartServerError, Resources.ErrorDetails, exc.Message), Resources.ApplicationName, MessageBoxButtons.OK, MessageBoxIcon.Stop);
+                    }
                 }
 
                 _startServer = new MenuItem(Resources.MenuStartServer, this.OnStartServer)
                 {
-                    Enabled = false
+                    Enabled = !running
                 };
-                _stopServer = new MenuItem(Resources.MenuStopServer, this.OnStopServer);
+                _stopServer = new MenuItem(Resources.MenuStopServer, this.OnStopServer)
+                {
+                    Enabled = running
+                };
 
                 _trayIcon = new NotifyIcon()
                 {
-                    Icon = Resources.key_on,
+                    Icon = running ? Resources.key_on : Resources.key_off,
                     ContextMenu = new ContextMenu(new[] { 
                         new MenuItem(Resources.MenuManageLicenses, this.OnShowLicenses),
                         new MenuItem(Resources.MenuViewClients, this.OnShowClients),
@@ -252,11 +268,13 @@ namespace ZeusConfigurator
                     case ServiceControllerStatus.StopPending:
                         errorMessage = Resources.ServerStopPending;
                         break;
-                    // Only Stopped or Paused lead to Start. A pending state only sets a message,
-                    // because Start would throw while a transition is in progress.
+                    // Stopped leads to Start and Paused to Continue. A pending state only sets a
+                    // message, because Start would throw while a transition is in progress.
                     case ServiceControllerStatus.Stopped:
-                    case ServiceControllerStatus.Paused:
                         _sc.Start();
+                        break;
+                    case ServiceControllerStatus.Paused:
+                        _sc.Continue();
                         break;
                 }
             }
@@ -264,10 +282,10 @@ namespace ZeusConfigurator
             {
                 errorMessage = exc.Message;
             }
-            // The result is read again after the attempt. A StartPending state counts as success,
-            // because Start returns without waiting for Running.
+            // The result is read again after the attempt. A StartPending or ContinuePending state
+            // counts as success, because Start and Continue return without waiting for Running.
             _sc.Refresh();
-            if ((_sc.Status == ServiceControllerStatus.Running) || (_sc.Status == ServiceControllerStatus.StartPending))
+            if ((_sc.Status == ServiceControllerStatus.Running) || (_sc.Status == ServiceControllerStatus.StartPending) || (_sc.Status == ServiceControllerStatus.ContinuePending))
             {
                 _trayIcon.Icon = Resources.key_on;
                 _startServer.Enabled = false;
@@ -299,16 +317,18 @@ namespace ZeusConfigurator
                     case ServiceControllerStatus.StartPending:
                         errorMessage = Resources.ServerStartPending;
                         break;
-                    // Only Running is stopped. Stopped, Paused and PausePending fall through and
-                    // are then treated as already stopped by the check below.
+                    // Running and Paused are stopped. PausePending only sets a message, because
+                    // Stop would throw while a transition is in progress.
                     case ServiceControllerStatus.Running:
                         _sc.Stop();
                         break;
                     case ServiceControllerStatus.Stopped:
                         break;
                     case ServiceControllerStatus.PausePending:
+                        errorMessage = Resources.ServerPausePending;
                         break;
                     case ServiceControllerStatus.Paused:
+                        _sc.Stop();
                         break;
                     default:
                         break;
@@ -319,9 +339,9 @@ namespace ZeusConfigurator
                 errorMessage = exc.Message;
             }
             _sc.Refresh();
-            // Success here means any state other than Running, StartPending or ContinuePending.
-            // The view models are told the server is gone only in that case.
-            if ((_sc.Status != ServiceControllerStatus.Running) && (_sc.Status != ServiceControllerStatus.StartPending) && (_sc.Status != ServiceControllerStatus.ContinuePending))
+            // Success here means Stopped or StopPending. The view models are told the server is
+            // gone only in that case.
+            if ((_sc.Status == ServiceControllerStatus.Stopped) || (_sc.Status == ServiceControllerStatus.StopPending))
             {
                 _trayIcon.Icon = Resources.key_off;
                 _startServer.Enabled = true;

@@ -100,7 +100,8 @@ Public Class UserActionLogger
         _logger = logger
 
         ' Unhandled exceptions anywhere in the application domain are passed to this logger's
-        ' handler from the moment an instance is built.
+        ' handler from the moment an instance is built, once however many instances share it.
+        RemoveHandler System.AppDomain.CurrentDomain.UnhandledException, AddressOf _logger.UnhandledExceptionHandler
         AddHandler System.AppDomain.CurrentDomain.UnhandledException, AddressOf _logger.UnhandledExceptionHandler
 
     End Sub

@@ -91,7 +91,7 @@ Public Class WebApiSendService
                                   ' library's error, or the server's error body.
                                   e.ResponseData.Message = t.Exception.Flatten().InnerException.Message
                                   RaiseEvent SendFailed(Nothing, e)
-                              ElseIf (t.IsCompleted) Then
+                              ElseIf (JsonConvert.DeserializeObject(Of CollectorResponseData)(t.Result).Result = Types.eResultType.OK) Then
                                   e.ResponseData = New CollectorResponseData() With {.Result = Types.eResultType.OK}
                                   RaiseEvent SendCompleted(Nothing, e)
                               Else
