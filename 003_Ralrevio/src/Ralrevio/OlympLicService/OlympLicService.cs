@@ -518,10 +518,6 @@ namespace Ralrevio.OlympLicService
 		{
 			Version version = Assembly.GetExecutingAssembly().GetName().Version;
 
-			LicServerMessage r = new LicServerMessage();
-			r.MessageType = LicServerMessage.eMessageType.GetForestVersionReply;
-			r.Message = version.ToString();
-
 			return CreateServerResponse(LicServerMessage.eMessageType.GetForestVersionReply, version.ToString());
 		}
 

@@ -1,7 +1,6 @@
 using System;
 using System.Net;
 using System.Security.Principal;
-using vysledky = System.Tuple<string, System.Net.WebProxy>;
 namespace Ralrevio.OlympLicService.Helpers
 {   
     class ProxyProvider
@@ -10,7 +9,6 @@ namespace Ralrevio.OlympLicService.Helpers
         private const String TEXT_PART = "www.microsoft.com";
         private const String DEFAULT_RALREVIO_PROXY = "http://192.168.1.3:3128";
 
-        private string _proxyAddress;
         public string ProxyAddress { get; set; }
 
         public ProxyProvider()
