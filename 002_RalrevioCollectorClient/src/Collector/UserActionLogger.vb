@@ -320,7 +320,7 @@ Public Class UserActionLogger
             ' With the VB = operator a Nothing string equals String.Empty. So LogAction(name,
             ' Nothing) and LogAction(name) update the same entry.
             If logData.ActionName = actionName AndAlso logData.Description = description Then
-                search = DirectCast(item.Data, LogDataAction)
+                search = logData
                 Exit For
             End If
         Next
@@ -366,7 +366,7 @@ Public Class UserActionLogger
 
     Private Function GetSupportAction(supportAction As String, [variant] As String) As LogDataSupportAction
         Dim search As LogDataSupportAction = _data.Where(Function(logData As UserActionLog)
-                                                             Return CInt(logData.Type) = eEventType.SupportAction
+                                                             Return logData.Type = eEventType.SupportAction
                                                          End Function).Select(Function(logData As UserActionLog)
                                                                                   Return DirectCast(logData.Data, LogDataSupportAction)
                                                                               End Function).Where(Function(logDataSupAction As LogDataSupportAction)
@@ -381,7 +381,7 @@ Public Class UserActionLogger
 
     Private Function GetOpenFirm(firmName As String, firmID As String) As LogDataFirmOpen
         Dim search As LogDataFirmOpen = _data.Where(Function(logData As UserActionLog)
-                                                        Return CInt(logData.Type) = eEventType.FirmOpen
+                                                        Return logData.Type = eEventType.FirmOpen
                                                     End Function).Select(Function(logData As UserActionLog)
                                                                              Return DirectCast(logData.Data, LogDataFirmOpen)
                                                                          End Function).Where(Function(logDataFirmOpen As LogDataFirmOpen)
@@ -396,7 +396,7 @@ Public Class UserActionLogger
 
     Private Function GetAnalyseEmail([variant] As Integer) As LogDataAutomaticAnalyseEmail
         Dim search As LogDataAutomaticAnalyseEmail = _data.Where(Function(logData As UserActionLog)
-                                                                     Return CInt(logData.Type) = eEventType.AutomaticAnalyseEmail
+                                                                     Return logData.Type = eEventType.AutomaticAnalyseEmail
                                                                  End Function).Select(Function(logData As UserActionLog)
                                                                                           Return DirectCast(logData.Data, LogDataAutomaticAnalyseEmail)
                                                                                       End Function).Where(Function(logDataAutoAnalEmail As LogDataAutomaticAnalyseEmail)
@@ -411,7 +411,7 @@ Public Class UserActionLogger
 
     Private Function GetAnalyseOpen(guid As String, name As String) As LogDataAnalyseOpen
         Dim search As LogDataAnalyseOpen = _data.Where(Function(logData As UserActionLog)
-                                                           Return CInt(logData.Type) = eEventType.AnalyseOpen
+                                                           Return logData.Type = eEventType.AnalyseOpen
                                                        End Function).Select(Function(logData As UserActionLog)
                                                                                 Return DirectCast(logData.Data, LogDataAnalyseOpen)
                                                                             End Function).Where(Function(logDataAnalOpen As LogDataAnalyseOpen)
@@ -426,7 +426,7 @@ Public Class UserActionLogger
 
     Private Function GetDashboardOpen(guid As String, name As String) As LogDataDashboardOpen
         Dim search As LogDataDashboardOpen = _data.Where(Function(logData As UserActionLog)
-                                                             Return CInt(logData.Type) = eEventType.DashboardOpen
+                                                             Return logData.Type = eEventType.DashboardOpen
                                                          End Function).Select(Function(logData As UserActionLog)
                                                                                   Return DirectCast(logData.Data, LogDataDashboardOpen)
                                                                               End Function).Where(Function(logDataDashOpen As LogDataDashboardOpen)
@@ -441,12 +441,10 @@ Public Class UserActionLogger
 
     Private Function GetUserInfo(userName As String, firmName As String, customerID As String, version As String) As LogUserInfo
         Dim search As LogUserInfo = _data.Where(Function(logData As UserActionLog)
-                                                    Return CInt(logData.Type) = eEventType.UserInfo
+                                                    Return logData.Type = eEventType.UserInfo
                                                 End Function).Select(Function(logData As UserActionLog)
                                                                          Return DirectCast(logData.Data, LogUserInfo)
-                                                                     End Function).Select(Function(logUserInfo As LogUserInfo)
-                                                                                              Return logUserInfo
-                                                                                          End Function).FirstOrDefault()
+                                                                     End Function).FirstOrDefault()
         ' Only the first call creates the entry. Later calls with different values return the
         ' existing entry unchanged, so user info cannot be updated until the logs are cleared.
         If search Is Nothing Then
@@ -461,12 +459,10 @@ Public Class UserActionLogger
 
     Private Function GetComputerInfo(memory As String, processor As String, resolution As String, operatingSystem As String) As LogComputerInfo
         Dim search As LogComputerInfo = _data.Where(Function(logData As UserActionLog)
-                                                        Return CInt(logData.Type) = eEventType.ComputerInfo
+                                                        Return logData.Type = eEventType.ComputerInfo
                                                     End Function).Select(Function(logData As UserActionLog)
                                                                              Return DirectCast(logData.Data, LogComputerInfo)
-                                                                         End Function).Select(Function(logComputerInfo As LogComputerInfo)
-                                                                                                  Return logComputerInfo
-                                                                                              End Function).FirstOrDefault()
+                                                                         End Function).FirstOrDefault()
         ' As with user info, the first recorded values stay until the logs are cleared.
         If search Is Nothing Then
             search = New LogComputerInfo With {.Memory = memory,
