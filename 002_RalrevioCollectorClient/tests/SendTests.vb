@@ -40,7 +40,7 @@ Public Class CollectorStandIn
     End Sub
 End Class
 
-''' <summary>C4 against the stand-in, C5, C7 and the HMAC header.</summary>
+''' <summary>Sending to the stand-in, the URL and timeout settings, the XML error log and the HMAC header.</summary>
 Public Class SendTests
     Implements IClassFixture(Of CollectorStandIn)
 
@@ -89,7 +89,7 @@ Public Class SendTests
     End Function
 
     <Fact>
-    Public Sub C4_SendLogsAndSendLogsAsyncArriveSigned()
+    Public Sub SendLogsAndSendLogsAsyncArriveSigned()
         Dim logger = NewLogger()
         logger.LogFormOpen("F1")
         logger.SendLogs(Info(CollectorStandIn.PassPhrase))
@@ -109,7 +109,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub C4_WrongPassPhraseFailsWithServerMessageAndXmlError()
+    Public Sub WrongPassPhraseFailsWithServerMessageAndXmlError()
         Dim logger = NewLogger()
         Dim before = ErrorFilesWith("Invalid signature").Length
         logger.LogFormOpen("F1")
@@ -122,7 +122,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub C4_SuccessStatusWithErrorResultInBodyFails()
+    Public Sub SuccessStatusWithErrorResultInBodyFails()
         Const url As String = "http://localhost:13112/api/v1/collector/"
         Using server As New HttpListener()
             server.Prefixes.Add(url)
@@ -145,7 +145,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub C5_UrlAndTimeoutPerSetting()
+    Public Sub UrlAndTimeoutPerSetting()
         SetSettings(False, True)
         Assert.Equal("https://collector.example/api/v1/collector", CustomConfig.WebApiUrl())
         Assert.Equal(TimeSpan.FromSeconds(30), CustomConfig.WebApiTimeout())
@@ -157,7 +157,7 @@ Public Class SendTests
     End Sub
 
     <Fact>
-    Public Sub C7_LoggerWritesXmlForExceptionAndUnhandledEvent()
+    Public Sub LoggerWritesXmlForExceptionAndUnhandledEvent()
         Dim tag = Guid.NewGuid().ToString()
         Logger.Default.LogToFile(New InvalidOperationException("logged " & tag))
         Logger.Default.UnhandledExceptionHandler(Me, New UnhandledExceptionEventArgs(New ArgumentException("unhandled " & tag), True))

@@ -5,7 +5,7 @@ Imports Ralrevio.Collector.Client.Shared
 Imports Ralrevio.Collector.XchangeObjects
 Imports Ralrevio.Collector.XchangeObjects.Types
 
-''' <summary>C1, C2, C3 and C6: what UserActionLogger hands its send service.</summary>
+''' <summary>What UserActionLogger records, clears and hands its send service; e-mail validation.</summary>
 Public Class UserActionLoggerTests
 
     Private Class CapturingSendService
@@ -34,7 +34,7 @@ Public Class UserActionLoggerTests
     End Function
 
     <Fact>
-    Public Sub C1_RecordsEachKindAggregatedAndSendClears()
+    Public Sub RecordsEachKindAggregatedAndSendClears()
         _logger.LogFormOpen("F1")
         _logger.LogFormOpen("F1")
         _logger.LogFormRecordsCount("F1", 5)
@@ -103,7 +103,7 @@ Public Class UserActionLoggerTests
     End Sub
 
     <Fact>
-    Public Sub C2_FirstUserAndComputerInfoStayUntilCleared()
+    Public Sub FirstUserAndComputerInfoStayUntilCleared()
         _logger.LogUserInfo("jana", "Firma", "C1", "1.0")
         _logger.LogUserInfo("peter", "Ina", "C2", "2.0")
         _logger.LogComputerInfo("8 GB", "i5", "1920x1080", "Win10")
@@ -121,7 +121,7 @@ Public Class UserActionLoggerTests
     End Sub
 
     <Fact>
-    Public Sub C3_ClearKeepsOnlyAllowedTypesAndTheirCounters()
+    Public Sub ClearKeepsOnlyAllowedTypesAndTheirCounters()
         _logger.LogFormOpen("F1")
         _logger.LogAction("A")
         _logger.LogUserInfo("jana", "Firma", "C1", "1.0")
@@ -140,7 +140,7 @@ Public Class UserActionLoggerTests
     End Sub
 
     <Fact>
-    Public Sub C6_ValidEmail()
+    Public Sub ValidEmail()
         Assert.True(Validations.IsValidEmail("jana.novak@firma-x.sk"))
         For Each bad In {Nothing, " ", "jana", "jana@firma", "jana@@firma.sk", "jana@firma.s", "ja na@firma.sk", "jana@-firma.sk"}
             Assert.False(Validations.IsValidEmail(bad), bad)

@@ -124,11 +124,11 @@ namespace OlympLicService.Tests
 
 		private static int Vyplaty(SignedLicense<string> lic) => (int)JObject.Parse(lic.License.Data)[R.Resources.attributePocetVyplat];
 
-		// S1: the started service answers Ping on its endpoint; when it stops, a client gets a reason, not an exception.
+		// The started service answers Ping on its endpoint; when it stops, a client gets a reason, not an exception.
 		[Fact]
-		public void S1_ServiceAnswersPingAndClientSurvivesStop()
+		public void ServiceAnswersPingAndClientSurvivesStop()
 		{
-			var factory = new ChannelFactory<Ralrevio.OlympLicClient.ILicService>(new NetTcpBinding(SecurityMode.None), $"net.tcp://{Dns.GetHostName()}:8731/OlympLicService");
+			var factory = new ChannelFactory<Ralrevio.OlympLicClient.ILicService>(new NetTcpBinding(SecurityMode.None), $"net.tcp://{Dns.GetHostName()}:{OlympLicServer.Port}/{OlympLicServer.Path}");
 			Assert.True(factory.CreateChannel().Ping());
 			factory.Abort();
 
@@ -149,9 +149,9 @@ namespace OlympLicService.Tests
 			}
 		}
 
-		// S2: each client gets a session under its name; Dispose says Goodbye and ends it.
+		// Each client gets a session under its name; Dispose says Goodbye and ends it.
 		[Fact]
-		public void S2_ConnectedClientsAreNamedUntilGoodbye()
+		public void ConnectedClientsAreNamedUntilGoodbye()
 		{
 			var name = $"{Environment.MachineName}\\{Environment.UserName}";
 			using (var a = Client())
@@ -166,9 +166,9 @@ namespace OlympLicService.Tests
 			}
 		}
 
-		// S2 rules: a wrong key, an unknown client, a bad introduction and an ended session get no answer.
+		// A wrong key, an unknown client, a bad introduction and an ended session get no answer.
 		[Fact]
-		public void S2_WrongKeysAndEndedSessionsGetNoAnswer()
+		public void WrongKeysAndEndedSessionsGetNoAnswer()
 		{
 			var s = new Session(Service);
 			var request = JsonConvert.SerializeObject(new Msg { MessageType = T.GetAllClients });
@@ -181,9 +181,9 @@ namespace OlympLicService.Tests
 			Assert.Empty(s.Raw(request));
 		}
 
-		// S3: the licence server stand-in refuses the activation; nothing is stored.
+		// The licence server stand-in refuses the activation; nothing is stored.
 		[Fact]
-		public void S3_ActivationIsRefusedWithTheServersMessage()
+		public void ActivationIsRefusedWithTheServersMessage()
 		{
 			var n = Number();
 			using (var c = Client())
@@ -196,9 +196,9 @@ namespace OlympLicService.Tests
 			Assert.False(File.Exists(Path.Combine(Folder, n + ".license")));
 		}
 
-		// S4, S5: reactivation and deactivation refused; the stored licence stays.
+		// Reactivation and deactivation refused; the stored licence stays.
 		[Fact]
-		public void S4_S5_RefusedReactivationAndDeactivationKeepTheLicence()
+		public void RefusedReactivationAndDeactivationKeepTheLicence()
 		{
 			var n = Number();
 			Lic(n, DateTime.Today.AddYears(1), 10);
@@ -213,9 +213,9 @@ namespace OlympLicService.Tests
 			Assert.True(File.Exists(Path.Combine(Folder, n + ".license")));
 		}
 
-		// S6: a stored licence is verified (the stand-in accepts no signature); an unknown number is not found.
+		// A stored licence is verified (the stand-in accepts no signature); an unknown number is not found.
 		[Fact]
-		public void S6_VerifyStoredAndUnknownLicence()
+		public void VerifyStoredAndUnknownLicence()
 		{
 			var n = Number();
 			Lic(n, DateTime.Today.AddYears(1), 10);
@@ -230,9 +230,9 @@ namespace OlympLicService.Tests
 			}
 		}
 
-		// S7: GetLic hands back the stored licence; an unknown number gives none with the reason.
+		// GetLic hands back the stored licence; an unknown number gives none with the reason.
 		[Fact]
-		public void S7_GetLicReturnsStoredLicence()
+		public void GetLicReturnsStoredLicence()
 		{
 			var n = Number();
 			Lic(n, DateTime.Today.AddYears(1), 42);
@@ -245,9 +245,9 @@ namespace OlympLicService.Tests
 			Assert.Equal(R.LicenseResultMessages.VerificationLicenseNotFound, r.ResponseMessage.MessageText);
 		}
 
-		// S8: every stored licence is listed with its verification state.
+		// Every stored licence is listed with its verification state.
 		[Fact]
-		public void S8_AllLicencesListedWithState()
+		public void AllLicencesListedWithState()
 		{
 			var n = Number();
 			Lic(n, DateTime.Today.AddYears(1), 10);
@@ -261,9 +261,9 @@ namespace OlympLicService.Tests
 			}
 		}
 
-		// S9: a lower temp licence asks for confirmation while the stored one is paid; SetLowerLic stores it.
+		// A lower temp licence asks for confirmation while the stored one is paid; SetLowerLic stores it.
 		[Fact]
-		public void S9_LowerLicenceConfirmedAndSet()
+		public void LowerLicenceConfirmedAndSet()
 		{
 			var n = Number();
 			Lic(n, DateTime.Today.AddYears(1), 50);
@@ -305,20 +305,20 @@ namespace OlympLicService.Tests
 			Assert.Equal(eLowerLicenseResult.Zostava, ask(none));
 		}
 
-		// S10: the service's version.
+		// The service's version.
 		[Fact]
-		public void S10_ForestVersion()
+		public void ForestVersion()
 		{
 			var r = new Session(Service).Ask<string>(T.GetForestVersion, null);
 			Assert.Equal(typeof(Svc).Assembly.GetName().Version.ToString(), r);
 		}
 
-		// S11: settings sent to the service are kept in its user.config and read back, through the
+		// Settings sent to the service are kept in its user.config and read back, through the
 		// service's own OlympLicService.exe.config (a domain whose entry assembly is the service).
 		[Fact]
-		public void S11_SettingsPersisted()
+		public void SettingsPersisted()
 		{
-			var domain = AppDomain.CreateDomain("S11", null, new AppDomainSetup { ApplicationBase = Folder, ConfigurationFile = Path.Combine(Folder, "OlympLicService.exe.config") });
+			var domain = AppDomain.CreateDomain("Settings", null, new AppDomainSetup { ApplicationBase = Folder, ConfigurationFile = Path.Combine(Folder, "OlympLicService.exe.config") });
 			try
 			{
 				domain.ExecuteAssembly(Path.Combine(Folder, "OlympLicService.exe"));
@@ -355,10 +355,10 @@ namespace OlympLicService.Tests
 		private static BasicPayrollInfo Sums(Session s, string n, string company, int month) =>
 			s.Ask<BasicPayrollInfo>(T.GetPayrollInfo, new BasicPayrollInfo { LicenseNumber = n, CompanyCode = company, Month = month });
 
-		// S12: payroll counts are summed per company and month; a blocked company is left out;
+		// Payroll counts are summed per company and month; a blocked company is left out;
 		// another company's saved count is not overwritten.
 		[Fact]
-		public void S12_PayrollSumsPerCompanyWithBlockedLeftOut()
+		public void PayrollSumsPerCompanyWithBlockedLeftOut()
 		{
 			var n = Number();
 			var s = new Session(Service);
@@ -379,9 +379,9 @@ namespace OlympLicService.Tests
 			finally { DeleteRegistry(n); }
 		}
 
-		// S12 SynchronizePayroll: counts lost from the registry come back from the payroll file.
+		// SynchronizePayroll: counts lost from the registry come back from the payroll file.
 		[Fact]
-		public void S12_SynchronizeRestoresRegistryFromFile()
+		public void SynchronizeRestoresRegistryFromFile()
 		{
 			var n = Number();
 			var s = new Session(Service);
